@@ -34,14 +34,18 @@ Public Class Form1Tests
         Return rows
     End Function
 
+    Private Function Rows() As List(Of String)
+        Return Query("SELECT User_Id, User_Name, Data FROM Users")
+    End Function
+
     <Fact>
     Public Sub FirstStartMakesTheStoreAndASecondStartKeepsItsRowsAndDeviceCode()
         Dim first = Started()
-        Assert.Empty(Query("SELECT User_Id, User_Name, Data FROM Users"))
+        Assert.Empty(Rows())
         first.User_Data("7", "Ann")
         Dim second = Started()
         Assert.Equal(first.Get_Data(), second.Get_Data())
-        Assert.Equal({"7|Ann|" & first.Get_Data()}, Query("SELECT User_Id, User_Name, Data FROM Users"))
+        Assert.Equal({"7|Ann|" & first.Get_Data()}, Rows())
     End Sub
 
     <Fact>
@@ -49,7 +53,7 @@ Public Class Form1Tests
         Dim form = Started()
         form.User_Data("7", "Ann")
         Assert.Matches("^[0-9A-F]{8}-ABCDEFGHIJKLMNOPQRSTUVWXYZ123456789$", Form1.Decryptvb(form.Get_Data(), "CHANGEME"))
-        Assert.Equal({"7|Ann|" & form.Get_Data()}, Query("SELECT User_Id, User_Name, Data FROM Users"))
+        Assert.Equal({"7|Ann|" & form.Get_Data()}, Rows())
     End Sub
 
     <Fact>
@@ -58,7 +62,7 @@ Public Class Form1Tests
         Assert.Equal(3, form.Check_Login())
         Query("DROP TABLE Users")
         Assert.Equal(3, form.Check_Login())
-        Assert.Empty(Query("SELECT User_Id, User_Name, Data FROM Users"))
+        Assert.Empty(Rows())
     End Sub
 
     <Fact>
@@ -66,7 +70,7 @@ Public Class Form1Tests
         Dim form = Started()
         form.User_Data("7", "Ann")
         form.Update_Name("Bo")
-        Assert.Equal({"7|Bo|" & form.Get_Data()}, Query("SELECT User_Id, User_Name, Data FROM Users"))
+        Assert.Equal({"7|Bo|" & form.Get_Data()}, Rows())
     End Sub
 
     <Fact>
