@@ -28,8 +28,8 @@ Public Class Form1
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Width = 1024
         Me.Height = 768
-        Me.Top = Me.Height \ 2 - Me.Height \ 2
-        Me.Left = Me.Width \ 2 - Me.Width \ 2
+        Me.Top = My.Computer.Screen.Bounds.Size.Height \ 2 - Me.Height \ 2
+        Me.Left = My.Computer.Screen.Bounds.Size.Width \ 2 - Me.Width \ 2
         dashboard.ObjectForScripting = Me
         dashboard.Width = My.Computer.Screen.Bounds.Size.Width
         dashboard.Height = My.Computer.Screen.Bounds.Size.Height
@@ -121,6 +121,7 @@ Public Class Form1
                         Dim ret = dashboard.Document.InvokeScript("storedata", p)
                         result = 1
                     Else
+                        sqlitereader.Close()
                         result = 3
                     End If
                 End Using
@@ -175,7 +176,7 @@ Public Class Form1
                 connection.Close()
             End Using
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
@@ -197,6 +198,7 @@ Public Class Form1
                 connection.Close()
             End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -217,7 +219,7 @@ Public Class Form1
             Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
             Return encoding.GetString(ms.ToArray)
         Catch e As Exception
-            Return e.Message
+            Return Nothing
         End Try
     End Function
 

@@ -82,11 +82,10 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub DecryptvbUndoesEncryptvbAndReturnsTheErrorOfABadText()
+    Public Sub DecryptvbUndoesEncryptvbAndReturnsNothingForABadText()
         Dim text = "Zoë ~#+= Ærø"
         Assert.Equal(text, Form1.Decryptvb(Form1.Encryptvb(text, "CHANGEME"), "CHANGEME"))
-        Dim bad = Assert.Throws(Of FormatException)(Function() Convert.FromBase64String("not base 64!"))
-        Assert.Equal(bad.Message, Form1.Decryptvb("not base 64!", "CHANGEME"))
+        Assert.Null(Form1.Decryptvb("not base 64!", "CHANGEME"))
     End Sub
 
     <Fact>
