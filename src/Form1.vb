@@ -26,8 +26,8 @@ Public Class Form1
     Dim connection As SqlConnection
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Me.Width = 1024
-        Me.Height = 768
+        Me.Width = maxWidth
+        Me.Height = maxHeight
         Me.Top = My.Computer.Screen.Bounds.Size.Height \ 2 - Me.Height \ 2
         Me.Left = My.Computer.Screen.Bounds.Size.Width \ 2 - Me.Width \ 2
         dashboard.ObjectForScripting = Me
