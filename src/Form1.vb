@@ -87,22 +87,16 @@ Public Class Form1
 
     Function GetDriveSerialNumber() As String
         Dim driveLetter As String = Mid(apppath, 1, 1)
-        Dim result = ""
         Dim dsk As New ManagementObject(
         "Win32_LogicalDisk.DeviceID=""" & driveLetter & ":""")
 
         dsk.Get()
-        result = dsk("VolumeSerialNumber").ToString
-        GetDriveSerialNumber = result
+        Return dsk("VolumeSerialNumber").ToString
     End Function
 
     Public Function Check_Login()
         Dim result = 0
         Try
-            Dim adapter As New SQLiteDataAdapter
-            Dim dataSet As New DataSet
-            Dim dataTable As New DataTable
-            Dim cmd As New SQLiteCommand
             SQLstr = "Select User_Id,User_Name from Users where Data=@Data limit 1"
             Using connection As New SQLiteConnection(liteconnection)
                 connection.Open()
@@ -118,7 +112,7 @@ Public Class Form1
                                 p(0) = sqlitereader("User_Id") & "~#" & sqlitereader("User_Name")
                             End While
                         End Using
-                        Dim ret = dashboard.Document.InvokeScript("storedata", p)
+                        dashboard.Document.InvokeScript("storedata", p)
                         result = 1
                     Else
                         sqlitereader.Close()
@@ -216,8 +210,7 @@ Public Class Form1
 
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
-            Dim encoding As System.Text.Encoding = System.Text.Encoding.UTF8
-            Return encoding.GetString(ms.ToArray)
+            Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
         Catch e As Exception
             Return Nothing
         End Try
