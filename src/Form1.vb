@@ -106,13 +106,13 @@ Public Class Form1
                     command.CommandText = SQLstr
                     Dim sqlitereader As SQLiteDataReader = command.ExecuteReader()
                     If (sqlitereader.HasRows) Then
-                        Dim p(0) As Object
+                        Dim args(0) As Object
                         Using sqlitereader
                             While sqlitereader.Read()
-                                p(0) = sqlitereader("User_Id") & "~#" & sqlitereader("User_Name")
+                                args(0) = sqlitereader("User_Id") & "~#" & sqlitereader("User_Name")
                             End While
                         End Using
-                        dashboard.Document.InvokeScript("storedata", p)
+                        dashboard.Document.InvokeScript("storedata", args)
                         result = 1
                     Else
                         sqlitereader.Close()
@@ -148,22 +148,22 @@ Public Class Form1
         Return devicecode
     End Function
 
-    Public Function Set_Sort_Field(ByVal f As Object)
-        orderfield = f
+    Public Function Set_Sort_Field(ByVal field As Object)
+        orderfield = field
     End Function
 
     Public Function Get_Sort_Field()
         Return orderfield
     End Function
 
-    Public Sub Update_Name(ByVal n As Object)
+    Public Sub Update_Name(ByVal userName As Object)
         Try
             SQLstr = "Update Users set User_Name=@User_Name"
             Using connection As New SQLiteConnection(liteconnection)
                 connection.Open()
                 Using command As New SQLiteCommand(connection)
                     command.Parameters.Add(New SQLiteParameter("@User_Name", ""))
-                    command.Parameters("@User_Name").Value = n
+                    command.Parameters("@User_Name").Value = userName
                     command.CommandText = SQLstr
                     command.ExecuteNonQuery()
                 End Using
@@ -174,7 +174,7 @@ Public Class Form1
         End Try
     End Sub
 
-    Public Sub User_Data(ByVal i As Object, ByVal n As Object)
+    Public Sub User_Data(ByVal userId As Object, ByVal userName As Object)
         Try
             SQLstr = "INSERT INTO Users ( User_Id,User_Name,Data) VALUES (@User_Id,@User_Name,@Data)"
             Using connection As New SQLiteConnection(liteconnection)
@@ -183,8 +183,8 @@ Public Class Form1
                     command.Parameters.Add(New SQLiteParameter("@User_Id", ""))
                     command.Parameters.Add(New SQLiteParameter("@User_Name", ""))
                     command.Parameters.Add(New SQLiteParameter("@Data", ""))
-                    command.Parameters("@User_Id").Value = i
-                    command.Parameters("@User_Name").Value = n
+                    command.Parameters("@User_Id").Value = userId
+                    command.Parameters("@User_Name").Value = userName
                     command.Parameters("@Data").Value = devicecode
                     command.CommandText = SQLstr
                     command.ExecuteNonQuery()
